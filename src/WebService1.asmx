@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="WebService1.asmx.vb" Class="BTTextMessengerWebService.WebService1" %>
