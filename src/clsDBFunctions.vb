@@ -940,19 +940,22 @@ SaveUsingDataSet_Error:
     End Function
 
     ''' <summary>
-    ''' Errors are caught: control always reaches the label, so m_cnMP2 ends as Nothing either
+    ''' Errors are caught: control always reaches the last line, so m_cnMP2 ends as Nothing either
     ''' way. A connection that is not Open is dropped without Close or Dispose. No result is
     ''' assigned, so the function yields False.
     ''' </summary>
     Public Function CloseDBConnection() As Boolean
-        On Error GoTo CloseConnection_Error
-        If m_cnMP2 Is Nothing = False Then
-            If (m_cnMP2.State = ConnectionState.Open) Then
-                m_cnMP2.Close()
-                m_cnMP2.Dispose()
+        ' Try rather than On Error: a procedure with On Error clears Err on entry, and the error
+        ' handlers that call this before Err.Raise(Err.Number, ...) need the caller's error kept.
+        Try
+            If m_cnMP2 Is Nothing = False Then
+                If (m_cnMP2.State = ConnectionState.Open) Then
+                    m_cnMP2.Close()
+                    m_cnMP2.Dispose()
+                End If
             End If
-        End If
-CloseConnection_Error:
+        Catch
+        End Try
         m_cnMP2 = Nothing
     End Function
 
@@ -982,7 +985,7 @@ CloseConnection_Error:
             End If
         End If
         dvData = Nothing
-        Return True
+        Return False
 DataExists_Error:
         dvData = Nothing
         Err.Raise(Err.Number, "DataExists", Err.Description)
