@@ -5,13 +5,13 @@ Imports Xunit
 ''' <summary>clsDBFunctions and clsMethods in process, against the stand-in and MariaDB (run.sh test starts them).</summary>
 Public Class DataAccessTests
 
-    Private Shared Function Db(ByVal Sql As String) As clsDBFunctions
+    Friend Shared Function Db(ByVal Sql As String) As clsDBFunctions
         Dim Result As New clsDBFunctions
         Result.SQLQuery = Sql
         Return Result
     End Function
 
-    Private Shared Sub Run(ByVal Sql As String)
+    Friend Shared Sub Run(ByVal Sql As String)
         Db(Sql).ExecuteQuery()
     End Sub
 

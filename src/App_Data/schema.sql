@@ -49,6 +49,15 @@ SELECT c.cus_str_Code, c.cus_str_Password, v.ven_bit_SmsOptOut, v.ven_bit_IsActi
        v.ven_str_Email AS Email, v.ven_num_AmountDue AS AmountDue
 FROM Customers c JOIN Vendors v ON v.cus_num_Id = c.cus_num_Id;
 
+-- A price of an item from its date on; spr_CurrentPrice marks the one in force at a date.
+CREATE TABLE IF NOT EXISTS ItemPrices (
+    itp_num_Id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+    itp_num_ItemId INT NOT NULL,
+    itp_num_Price DECIMAL(12,2) NOT NULL,
+    itp_dtm_Date DATE NOT NULL,
+    itp_bit_IsCurrent BOOLEAN NOT NULL DEFAULT FALSE
+);
+
 DELIMITER //
 
 -- SMS reaches vendors with a cell number who have not opted out; e-mail those with an address.
@@ -178,5 +187,31 @@ CREATE OR REPLACE PROCEDURE BTTEXT_getVendorInfoForInsertRcvSMS(ParamCustomerCod
     SELECT VendorID, VendorName, CellNumber, Email FROM BTTEXT_CustomerVendors
     WHERE cus_str_Code = ParamCustomerCode AND cus_str_Password = paramCustomerPwd AND CellNumber = ParamVendorCellNum
     ORDER BY VendorName, VendorID//
+
+-- Paging for clsDBFunctions: the table, fields, criteria (with its WHERE) and ORDER BY clauses come as SQL text.
+CREATE OR REPLACE PROCEDURE spr_LookupCount(IN_TABLE TEXT, IN_CRITERIA TEXT)
+    EXECUTE IMMEDIATE CONCAT('SELECT COUNT(*) AS TOT FROM ', IN_TABLE, ' ', COALESCE(IN_CRITERIA, ''))//
+CREATE OR REPLACE PROCEDURE spr_Distinct_LookupCount(IN_FIELD TEXT, IN_TABLE TEXT, IN_CRITERIA TEXT)
+    EXECUTE IMMEDIATE CONCAT('SELECT COUNT(DISTINCT ', IN_FIELD, ') AS TOT FROM ', IN_TABLE, ' ', COALESCE(IN_CRITERIA, ''))//
+
+-- One page: the first IN_MAXSIZE rows in the sub order, the last IN_PAGESIZE of those (taken in the
+-- reversed order IN_ORDERBYMAIN1), returned in the order IN_ORDERBYMAIN2.
+CREATE OR REPLACE PROCEDURE spr_PagedLookup(pDistinct BOOLEAN, IN_TABLE TEXT, IN_FIELDS TEXT, IN_ORDERBYSUB TEXT, IN_ORDERBYMAIN1 TEXT,
+    IN_ORDERBYMAIN2 TEXT, IN_PAGESIZE INT, IN_MAXSIZE BIGINT, IN_CRITERIA TEXT)
+    EXECUTE IMMEDIATE CONCAT('SELECT * FROM (SELECT * FROM (SELECT ', IF(pDistinct, 'DISTINCT ', ''), IN_FIELDS, ' FROM ', IN_TABLE, ' ',
+        COALESCE(IN_CRITERIA, ''), ' ', COALESCE(IN_ORDERBYSUB, ''), ' LIMIT ', IN_MAXSIZE, ') AS PageSub ',
+        COALESCE(IN_ORDERBYMAIN1, ''), ' LIMIT ', IN_PAGESIZE, ') AS PageMain ', COALESCE(IN_ORDERBYMAIN2, ''))//
+CREATE OR REPLACE PROCEDURE spr_Lookup(IN_TABLE TEXT, IN_FIELDS TEXT, IN_ORDERBYSUB TEXT, IN_ORDERBYMAIN1 TEXT, IN_ORDERBYMAIN2 TEXT,
+    IN_PAGESIZE INT, IN_MAXSIZE BIGINT, IN_CRITERIA TEXT)
+    CALL spr_PagedLookup(FALSE, IN_TABLE, IN_FIELDS, IN_ORDERBYSUB, IN_ORDERBYMAIN1, IN_ORDERBYMAIN2, IN_PAGESIZE, IN_MAXSIZE, IN_CRITERIA)//
+CREATE OR REPLACE PROCEDURE spr_Distinct_Lookup(IN_TABLE TEXT, IN_FIELDS TEXT, IN_ORDERBYSUB TEXT, IN_ORDERBYMAIN1 TEXT, IN_ORDERBYMAIN2 TEXT,
+    IN_PAGESIZE INT, IN_MAXSIZE BIGINT, IN_CRITERIA TEXT)
+    CALL spr_PagedLookup(TRUE, IN_TABLE, IN_FIELDS, IN_ORDERBYSUB, IN_ORDERBYMAIN1, IN_ORDERBYMAIN2, IN_PAGESIZE, IN_MAXSIZE, IN_CRITERIA)//
+
+-- For each item, the latest price dated on or before dtm_LatestDate becomes the current one.
+CREATE OR REPLACE PROCEDURE spr_CurrentPrice(dtm_LatestDate DATETIME)
+    UPDATE ItemPrices p SET itp_bit_IsCurrent = (p.itp_num_Id <=> (SELECT q.itp_num_Id FROM ItemPrices q
+        WHERE q.itp_num_ItemId = p.itp_num_ItemId AND q.itp_dtm_Date <= dtm_LatestDate
+        ORDER BY q.itp_dtm_Date DESC, q.itp_num_Id DESC LIMIT 1))//
 
 DELIMITER ;
