@@ -268,13 +268,14 @@ Public Class TdsSession
         Execute(Command, Reply, &HFF, False, False)
         Reply.U8(&H79) : Reply.I32(0)
         For i As Integer = 0 To Given.Count - 1
-            If Not Given(i).IsOutput Then Continue For
-            Dim Own As MySqlParameter = Command.Parameters.Cast(Of MySqlParameter).FirstOrDefault(Function(p) SameName(Given(i).Name, p.ParameterName))
+            Dim Output As RpcParameter = Given(i)
+            If Not Output.IsOutput Then Continue For
+            Dim Own As MySqlParameter = Command.Parameters.Cast(Of MySqlParameter).FirstOrDefault(Function(p) SameName(Output.Name, p.ParameterName))
             Dim Result As Object = If(Own Is Nothing, DBNull.Value, Own.Value)
             Dim ResultType As Type = If(IsDBNull(Result) OrElse Result Is Nothing, GetType(String), Result.GetType())
             Reply.U8(&HAC)
             Reply.U16(i)
-            Reply.BVarchar(Given(i).Name)
+            Reply.BVarchar(Output.Name)
             Reply.U8(1)
             Reply.I32(0)
             Reply.U16(1)

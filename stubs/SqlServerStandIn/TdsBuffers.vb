@@ -53,10 +53,6 @@ Public Class TdsReader
         Return Utf16(U8())
     End Function
 
-    Public Function UsVarchar() As String
-        Return Utf16(U16())
-    End Function
-
     ''' <summary>Skips ALL_HEADERS, which opens batch, RPC and transaction requests.</summary>
     Public Sub SkipAllHeaders()
         Position += BitConverter.ToInt32(Data, Position)
