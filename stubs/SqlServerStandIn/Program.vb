@@ -251,20 +251,17 @@ Public Class TdsSession
             For Each Parameter As RpcParameter In Given.Skip(2)
                 Command.Parameters.AddWithValue(Parameter.Name, If(Parameter.Value, DBNull.Value))
             Next
-            Execute(Command, Reply, &HFF, False, False)
-            Reply.U8(&H79) : Reply.I32(0)
-            Reply.Done(&HFE, 0, 0, 0)
-            Return
+        Else
+            ' Each of the procedure's own parameters takes the value passed under its name; one not passed is NULL.
+            Command = New MySqlCommand(Name, m_Db)
+            Command.CommandType = CommandType.StoredProcedure
+            Command.Transaction = m_Transaction
+            MySqlCommandBuilder.DeriveParameters(Command)
+            For Each Own As MySqlParameter In Command.Parameters
+                Dim Match As RpcParameter = Given.Find(Function(p) SameName(p.Name, Own.ParameterName))
+                Own.Value = If(Match Is Nothing OrElse Match.Value Is Nothing, DBNull.Value, Match.Value)
+            Next
         End If
-        ' Each of the procedure's own parameters takes the value passed under its name; one not passed is NULL.
-        Command = New MySqlCommand(Name, m_Db)
-        Command.CommandType = CommandType.StoredProcedure
-        Command.Transaction = m_Transaction
-        MySqlCommandBuilder.DeriveParameters(Command)
-        For Each Own As MySqlParameter In Command.Parameters
-            Dim Match As RpcParameter = Given.Find(Function(p) SameName(p.Name, Own.ParameterName))
-            Own.Value = If(Match Is Nothing OrElse Match.Value Is Nothing, DBNull.Value, Match.Value)
-        Next
         Execute(Command, Reply, &HFF, False, False)
         Reply.U8(&H79) : Reply.I32(0)
         For i As Integer = 0 To Given.Count - 1
