@@ -272,6 +272,7 @@ GetDataSet_Error:
             With cmdQuery
                 .CommandText = SQLQuery
                 .Connection = m_cnMP2
+                If m_IsTransactionStarted Then .Transaction = SqlTrans
                 .ExecuteNonQuery()
             End With
         End If
@@ -940,11 +941,13 @@ SaveUsingDataSet_Error:
     End Function
 
     ''' <summary>
-    ''' Errors are caught: control always reaches the last line, so m_cnMP2 ends as Nothing either
-    ''' way. A connection that is not Open is dropped without Close or Dispose. No result is
-    ''' assigned, so the function yields False.
+    ''' While a transaction is started, m_cnMP2 stays open for CommitTransactions or RollBackTrans.
+    ''' Otherwise errors are caught: control always reaches the last line, so m_cnMP2 ends as
+    ''' Nothing either way. A connection that is not Open is dropped without Close or Dispose. No
+    ''' result is assigned, so the function yields False.
     ''' </summary>
     Public Function CloseDBConnection() As Boolean
+        If m_IsTransactionStarted Then Exit Function
         ' Try rather than On Error: a procedure with On Error clears Err on entry, and the error
         ' handlers that call this before Err.Raise(Err.Number, ...) need the caller's error kept.
         Try
@@ -1197,6 +1200,7 @@ GetLatestPrice_Error:
                 End If
                 cmdRead.CommandText = strSQL
                 cmdRead.Connection = m_cnMP2
+                If m_IsTransactionStarted Then cmdRead.Transaction = SqlTrans
                 ' ExecuteScalar yields Nothing when there are no rows and DBNull.Value when
                 ' the first value is NULL; callers must handle both.
                 objValue = cmdRead.ExecuteScalar()

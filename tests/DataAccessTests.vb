@@ -56,14 +56,19 @@ Public Class DataAccessTests
     End Sub
 
     <Fact>
-    Public Sub TransactionsBeginCommitAndRollBack()
-        Dim Work As New clsDBFunctions
+    Public Sub TransactionsCommitAndRollBackTheirWork()
+        Run("DROP TABLE IF EXISTS t_trans")
+        Run("CREATE TABLE t_trans (id INT PRIMARY KEY)")
+        Dim Work As clsDBFunctions = Db("INSERT INTO t_trans VALUES (1)")
         Assert.True(Work.BeginTransactions())
+        Work.ExecuteQuery()
         Work.CommitTransactions()
+        Assert.True(Db("SELECT * FROM t_trans WHERE id = 1").DataExists())
+        Work = Db("INSERT INTO t_trans VALUES (2)")
         Assert.True(Work.BeginTransactions())
+        Work.ExecuteQuery()
         Work.RollBackTrans()
-        Assert.True(Work.BeginTransactions())
-        Work.RollBackTrans()
+        Assert.False(Db("SELECT * FROM t_trans WHERE id = 2").DataExists())
     End Sub
 
     <Fact>
