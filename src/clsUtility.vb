@@ -582,6 +582,7 @@ badexit:
 
         If Not objSession Is Nothing Then
             If objSession("OceanSide") <> Nothing Then
+                blOK = True
             End If
         End If
 

@@ -48,6 +48,18 @@ Public Class DataAccessTests
     End Sub
 
     <Fact>
+    Public Sub AdapterParameterReachesTheDatabase()
+        Run("DROP TABLE IF EXISTS t_adapter")
+        Run("CREATE TABLE t_adapter (id INT PRIMARY KEY, name VARCHAR(20))")
+        Run("INSERT INTO t_adapter VALUES (1, 'one'), (2, 'two')")
+        Dim Adapter As New SqlDataAdapter("SELECT name FROM t_adapter WHERE id = @id", New clsDBFunctions().ConnectionString)
+        Assert.True(New clsUtility().AddParameterToAdapter(Adapter, "@id", 2, DbType.Int32))
+        Dim Table As New DataTable
+        Adapter.Fill(Table)
+        Assert.Equal("two", CStr(Table.Rows.Cast(Of DataRow).Single()("name")))
+    End Sub
+
+    <Fact>
     Public Sub ErrorsCarryMariaDbsMessage()
         Dim Failure As Exception = Assert.ThrowsAny(Of Exception)(Sub() Run("SELECT * FROM no_such_table"))
         Assert.Contains("no_such_table", Failure.Message)

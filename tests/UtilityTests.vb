@@ -90,7 +90,8 @@ Public Class UtilityTests
         Utility.Redirect(Response, "Other.aspx")
         Assert.Equal({"../Forms/Error.aspx", "../Forms/UserLogin.aspx", "../Forms/NoRights.aspx?ButIndex=2&TabIndex=3",
                       "../Forms/Product.aspx?ButIndex=0&TabIndex=0", "Other.aspx"}, Response.Urls)
-        Assert.False(Utility.IsValidSession(New Hashtable From {{"OceanSide", "x"}}, Response))
+        Assert.True(Utility.IsValidSession(New Hashtable From {{"OceanSide", "x"}}, Response))
+        Assert.False(Utility.IsValidSession(New Hashtable, Response))
 
         Dim Months As New HtmlSelect
         Assert.True(Utility.FillHTMLStaticCombo(Months, True, True))
