@@ -126,10 +126,10 @@ Public Class WebServiceTests
     <Fact>
     Public Sub NotesAreStoredPerRow()
         Dim Xml As String = "<NewDataSet><VendorList><VendorID>" & Data.Ids("Alpha") & "</VendorID><Notes>Rent due</Notes></VendorList>" &
-                            "<VendorList><VendorID>" & Data.Ids("Echo") & "</VendorID><Notes>Welcome</Notes></VendorList></NewDataSet>"
+                            "<VendorList><VendorID>" & Data.Ids("Echo") & "</VendorID><Notes>Quilts &amp; rugs &lt;paid&gt;</Notes></VendorList></NewDataSet>"
         Assert.Equal("SUCCESS", Soap("UpdateBTVendorNotes", "StrxmlNotes", Xml, "StrCustCode", Data.Code, "StrCustPWD", "pw"))
         Assert.Equal("Rent due", New clsDBFunctions().ExecuteScalar("SELECT vnt_str_Note FROM VendorNotes WHERE ven_num_Id = " & Data.Ids("Alpha")))
-        Assert.Equal("Welcome", New clsDBFunctions().ExecuteScalar("SELECT vnt_str_Note FROM VendorNotes WHERE ven_num_Id = " & Data.Ids("Echo")))
+        Assert.Equal("Quilts & rugs <paid>", New clsDBFunctions().ExecuteScalar("SELECT vnt_str_Note FROM VendorNotes WHERE ven_num_Id = " & Data.Ids("Echo")))
         Assert.Equal("FAILED", Soap("UpdateBTVendorNotes", "StrxmlNotes", "<NewDataSet><VendorList>", "StrCustCode", Data.Code, "StrCustPWD", "pw"))
         Assert.Equal("FAILED", Soap("UpdateBTVendorNotes", "StrxmlNotes", Xml, "StrCustCode", Data.Code, "StrCustPWD", "wrong"))
     End Sub

@@ -154,7 +154,8 @@ BEGIN
     DECLARE total INT DEFAULT ExtractValue(xmlVendorSMSData, 'count(/NewDataSet/VendorList)');
     WHILE i <= total DO
         INSERT INTO VendorNotes (ven_num_Id, vnt_str_Note, vnt_dtm_Created)
-        SELECT VendorID, ExtractValue(xmlVendorSMSData, CONCAT('/NewDataSet/VendorList[', i, ']/Notes')), NOW()
+        SELECT VendorID, REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(ExtractValue(xmlVendorSMSData, CONCAT('/NewDataSet/VendorList[', i, ']/Notes')),
+            '&lt;', '<'), '&gt;', '>'), '&quot;', '"'), '&apos;', ''''), '&amp;', '&'), NOW()
         FROM BTTEXT_CustomerVendors
         WHERE cus_str_Code = ParamCustomerCode AND cus_str_Password = ParamCustomerPassword
           AND CAST(VendorID AS CHAR) = TRIM(ExtractValue(xmlVendorSMSData, CONCAT('/NewDataSet/VendorList[', i, ']/VendorID')));
