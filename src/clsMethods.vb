@@ -17,8 +17,8 @@ Public Class clsMethods
     ''' </summary>
     Public Shared _connStr As String = ConfigurationManager.ConnectionStrings("ConnectionString").ConnectionString
     ''' <summary>
-    ''' Every method shares this one connection. Each must close it before returning, because Open
-    ''' on a connection that is already open throws.
+    ''' Not used by the methods below: each opens its own connection from _connStr, because requests
+    ''' that come at the same time must not share one.
     ''' </summary>
     Public Shared connection As New SqlConnection(_connStr)
 
@@ -35,11 +35,11 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
-        ' The round trip through text keeps only the date. A value with a time of 14:30 comes back
-        ' at midnight, with the year passed as two digits.
-        Dim TransDate1 As Date = CDate(Format(TransDate, "MM/dd/yy"))
+        ' Only the date is kept: a value with a time of 14:30 goes on at midnight.
+        Dim TransDate1 As Date = TransDate.Date
 
         Try
 
@@ -106,6 +106,7 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
         Dim TransDate1 As String = TransDate
@@ -161,6 +162,7 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
         Dim TransDate1 As String = TransDate
@@ -216,11 +218,12 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
-        ' The Date is turned into text by implicit conversion in the current culture. Unlike the
-        ' combined weekly method, any time of day stays in the string.
-        Dim TransDate1 As String = TransDate
+        ' The Date is turned into text month first (the invariant culture), whatever the server's
+        ' culture. Unlike the combined weekly method, any time of day stays in the string.
+        Dim TransDate1 As String = TransDate.ToString(Globalization.CultureInfo.InvariantCulture)
 
         Try
 
@@ -274,6 +277,7 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
 
@@ -326,6 +330,7 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
 
@@ -400,6 +405,7 @@ Public Class clsMethods
         If StrxmlNotes IsNot Nothing Then
             Dim cmd As New SqlCommand()
             Dim DT_GetQuerySQL As New DataSet()
+            Dim connection As New SqlConnection(_connStr)
             Try
                 ' The parameters are built before Open, so an error here never leaves the
                 ' connection open.
@@ -430,6 +436,7 @@ Public Class clsMethods
         Dim RetValue As String = "FAILED"
 
         Dim cmd As New SqlCommand()
+        Dim connection As New SqlConnection(_connStr)
         Try
             cmd.Connection = connection
 
@@ -467,6 +474,7 @@ Public Class clsMethods
         Dim sSQL As New StringBuilder()
         Dim DT_GetQuerySQL As New DataSet()
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
         Try
             ' The connection is not opened here, so Fill opens it and closes it again by itself.
             cmd.Connection = connection
@@ -506,6 +514,7 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
 
@@ -563,6 +572,7 @@ Public Class clsMethods
         Dim sSQL As New StringBuilder()
         Dim DT_GetQuerySQL As New DataSet()
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
         Try
             cmd.Connection = connection
 
@@ -605,6 +615,7 @@ Public Class clsMethods
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
 

@@ -1,6 +1,8 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Net
 Imports System.Security
+Imports System.Threading
 Imports System.Xml.Linq
 Imports Xunit
 
@@ -68,6 +70,17 @@ Public Class WebServiceTests
         Return XDocument.Parse(Xml).Root.Elements("VendorList").Select(Function(Row) String.Join("|", Columns.Select(Function(c) CStr(Row.Element(c))))).ToArray()
     End Function
 
+    ''' <summary>Runs a call in process, in a culture that writes the day before the month.</summary>
+    Private Shared Function DayFirst(ByVal Work As Func(Of String)) As String
+        Dim Culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+        Try
+            Return Work()
+        Finally
+            Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+    End Function
+
     Private Function Call4(ByVal Operation As String, ByVal FirstName As String, ByVal First As String, ByVal EmailOrSms As Integer, Optional ByVal Password As String = "pw") As String
         Return Soap(Operation, FirstName, First, "EmailOrSms", CStr(EmailOrSms), "StrCustCode", Data.Code, "StrCustPWD", Password)
     End Function
@@ -78,6 +91,7 @@ Public Class WebServiceTests
         Assert.Equal({"Alpha|alpha@x.test|B1, B2", "Bravo|bravo@x.test|B3", "Echo|echo@x.test|B5"},
                      Rows(Call4("GetReservedBoothsCWeekly", "CWdatePeriod", "2026-03-02T00:00:00", 0), "VendorName", "Email", "Booths"))
         Assert.Equal("NO RESERVATION", Call4("GetReservedBoothsCWeekly", "CWdatePeriod", "2026-03-02T00:00:00", 1, "wrong"))
+        Assert.Equal({"Alpha|B1, B2", "Charlie|B4"}, Rows(DayFirst(Function() clsMethods.GetReservedBoothsCWeekly(#3/2/2026#, 1, Data.Code, "pw")), "VendorName", "Booths"))
         Assert.Contains("CommandText", Assert.Throws(Of InvalidOperationException)(Function() Call4("GetReservedBoothsCWeekly", "CWdatePeriod", "2026-03-02T00:00:00", 2)).Message)
     End Sub
 
@@ -97,6 +111,7 @@ Public Class WebServiceTests
     Public Sub WeeklyGivesARowPerBooth()
         Assert.Equal({"Alpha|555-0001|B1", "Alpha|555-0001|B2", "Charlie|555-0003|B4"},
                      Rows(Call4("GetReservedBoothsWeekly", "WdatePeriod", "2026-03-02T00:00:00", 1), "VendorName", "CellNumber", "Booth"))
+        Assert.Equal({"Alpha|B1", "Alpha|B2", "Charlie|B4"}, Rows(DayFirst(Function() clsMethods.GetReservedBoothsWeekly(#3/2/2026#, 1, Data.Code, "pw")), "VendorName", "Booth"))
     End Sub
 
     <Fact>
@@ -156,6 +171,10 @@ Public Class WebServiceTests
     Public Sub ReceivedSmsFindsTheSender()
         Assert.Equal({"Bravo"}, Rows(Soap("GetVendorInfoForReceivedSMS", "StrCustCode", Data.Code, "StrCustPWD", "pw", "FromNum", "555-0002"), "VendorName"))
         Assert.Equal("NO VENDORS", Soap("GetVendorInfoForReceivedSMS", "StrCustCode", Data.Code, "StrCustPWD", "pw", "FromNum", "555-9999"))
+        ' Requests that come at the same time each get their answer.
+        Dim Together As String() = Enumerable.Range(0, 8).AsParallel().WithDegreeOfParallelism(8).Select(
+            Function(i) Soap("GetVendorInfoForReceivedSMS", "StrCustCode", Data.Code, "StrCustPWD", "pw", "FromNum", "555-0002")).ToArray()
+        Assert.All(Together, Sub(Reply) Assert.Equal({"Bravo"}, Rows(Reply, "VendorName")))
     End Sub
 
     <Fact>
