@@ -118,8 +118,9 @@ Public Class clsDBFunctions
                 m_IsTransactionStarted = False
             Catch ex As Exception
                 ' After a failed commit the flag stays True, so RollBackTrans can still be
-                ' tried. The exception is not passed on.
+                ' tried. The exception is passed on.
                 m_IsTransactionStarted = True
+                Throw
             End Try
         End If
     End Sub
@@ -194,6 +195,7 @@ Public Class clsDBFunctions
                 End If
                 cmdRead.CommandText = SQLQuery
                 cmdRead.Connection = m_cnMP2
+                If m_IsTransactionStarted Then cmdRead.Transaction = SqlTrans
                 sdaRead = New SqlDataAdapter()
                 dtsRead = New DataSet
                 sdaRead.SelectCommand = cmdRead
@@ -235,6 +237,7 @@ Public Class clsDBFunctions
         ' brings its parameters and type.
         cmdQuery.CommandText = SQLQuery
         cmdQuery.Connection = m_cnMP2
+        If m_IsTransactionStarted Then cmdQuery.Transaction = SqlTrans
         dsData = New DataSet
         With sdaQuery
             .SelectCommand = cmdQuery
@@ -526,8 +529,9 @@ GetLimitedDataset_Error:
                 .Connection = m_cnMP2
                 .CommandText = strSql
                 .CommandType = CommandType.Text
+                If m_IsTransactionStarted Then .Transaction = SqlTrans
             End With
-            Return cmdScalar.ExecuteScalar()
+            getCmdScalar = cmdScalar.ExecuteScalar()
         End If
         CloseDBConnection()
         cmdScalar = Nothing
@@ -767,6 +771,7 @@ ExecuteScalar_Error:
                 strSortAlias = " ORDER BY " & strSortAlias
             End If
             .Connection = m_cnMP2
+            If m_IsTransactionStarted Then .Transaction = SqlTrans
 
             If (blDistinct And Len(Trim(strDistField)) > 0) Then
                 .CommandText = "spr_Distinct_LookupCount"
@@ -844,8 +849,7 @@ ExecuteScalar_Error:
             End If
         End With
         strErrMsg = ""
-        ' This path returns without CloseDBConnection, so m_cnMP2 stays open on this instance
-        ' until another method closes it.
+        CloseDBConnection()
         Return True
 GetLimitedDataset_CleanUp:
 
@@ -932,9 +936,8 @@ GetLimitedDataset_Error:
 SaveUsingDataSet_Error:
         CloseDBConnection()
         sdaPages = Nothing
-        ' On failure the caller's reference to dsData, with its unsaved changes, is set to
-        ' Nothing.
-        dsData = Nothing
+        ' On failure the caller keeps dsData with its unsaved changes, so the save can be tried
+        ' again.
         Err.Raise(Err.Number, "SaveUsingDataSet", Err.Description)
         Resume
         Return False
@@ -1040,6 +1043,7 @@ DataExists_Error:
 
             OpenDBConnection()
             cmdQuery.Connection = m_cnMP2
+            If m_IsTransactionStarted Then cmdQuery.Transaction = SqlTrans
             ' Here any size of 0 or less defaults to 10.
             If Pagesize <= 0 Then Pagesize = 10
             If CurrentPage <= 0 Then CurrentPage = 1
@@ -1322,7 +1326,7 @@ GetLatestPrice_Error:
 EndSub:
         db = Nothing
         dvRead = Nothing
-        Return True
+        Return False
 
 FillCombo_Error:
         db = Nothing
@@ -1419,7 +1423,7 @@ FillCombo_Error:
 EndSub:
         db = Nothing
         dvRead = Nothing
-        Return True
+        Return False
 
 FillCombo_Error:
         db = Nothing

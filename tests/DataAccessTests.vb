@@ -15,6 +15,13 @@ Public Class DataAccessTests
         Db(Sql).ExecuteQuery()
     End Sub
 
+    ''' <summary>An instance whose pool holds one connection: a call that keeps its connection makes the next one wait in vain.</summary>
+    Friend Shared Function OnePool(ByVal Sql As String) As clsDBFunctions
+        Dim Result As clsDBFunctions = Db(Sql)
+        Result.ConnectionString &= ";Max Pool Size=1;Connect Timeout=3"
+        Return Result
+    End Function
+
     <Fact>
     Public Sub ReadsAQuery()
         Run("DROP TABLE IF EXISTS t_read")
@@ -45,6 +52,9 @@ Public Class DataAccessTests
         Db("INSERT INTO t_scalar VALUES (1, @note)").ExecuteQuery(Command)
         Assert.Equal(4500, CInt(New clsDBFunctions().ExecuteScalar("SELECT LENGTH(note) FROM t_scalar")))
         Assert.Equal(New String("x"c, 4500), New clsDBFunctions().getExecuteScalar("SELECT note FROM t_scalar WHERE id = 1"))
+        ' getExecuteScalar gives its connection back.
+        Assert.Equal(1, CInt(OnePool("").getExecuteScalar("SELECT 1")))
+        Assert.Equal(1, CInt(OnePool("").getExecuteScalar("SELECT 1")))
     End Sub
 
     <Fact>
@@ -74,6 +84,9 @@ Public Class DataAccessTests
         Dim Work As clsDBFunctions = Db("INSERT INTO t_trans VALUES (1)")
         Assert.True(Work.BeginTransactions())
         Work.ExecuteQuery()
+        ' A read on the same instance runs inside the transaction and sees the row.
+        Work.SQLQuery = "SELECT * FROM t_trans WHERE id = 1"
+        Assert.True(Work.DataExists())
         Work.CommitTransactions()
         Assert.True(Db("SELECT * FROM t_trans WHERE id = 1").DataExists())
         Work = Db("INSERT INTO t_trans VALUES (2)")
@@ -81,6 +94,14 @@ Public Class DataAccessTests
         Work.ExecuteQuery()
         Work.RollBackTrans()
         Assert.False(Db("SELECT * FROM t_trans WHERE id = 2").DataExists())
+        ' A commit on a connection that the database has dropped fails, and says so.
+        Work = Db("INSERT INTO t_trans VALUES (3)")
+        Work.ConnectionString &= ";Pooling=False"
+        Assert.True(Work.BeginTransactions())
+        Work.ExecuteQuery()
+        Run("KILL " & Work.ExecuteScalar("SELECT CONNECTION_ID()"))
+        Assert.ThrowsAny(Of Exception)(Sub() Work.CommitTransactions())
+        Assert.False(Db("SELECT * FROM t_trans WHERE id = 3").DataExists())
     End Sub
 
     <Fact>
@@ -94,9 +115,14 @@ Public Class DataAccessTests
         Data.Tables(0).Rows(0)("name") = "after"
         Data.Tables(0).Rows.Add(2, "added")
         Assert.True(New clsDBFunctions().SaveUsingDataSet(Data, "SELECT id, name FROM t_save"))
+        ' A save that fails leaves the caller its changes, to mend and save again.
+        Data.Tables(0).Rows.Add(1, "again")
+        Assert.ThrowsAny(Of Exception)(Function() New clsDBFunctions().SaveUsingDataSet(Data, "SELECT id, name FROM t_save"))
+        Data.Tables(0).Rows(2)("id") = 3
+        Assert.True(New clsDBFunctions().SaveUsingDataSet(Data, "SELECT id, name FROM t_save"))
         Dim View As DataView = Nothing
         Db("SELECT name FROM t_save ORDER BY id").GetReadOnlyData(View)
-        Assert.Equal({"after", "added"}, View.Cast(Of DataRowView).Select(Function(r) CStr(r("name"))))
+        Assert.Equal({"after", "added", "again"}, View.Cast(Of DataRowView).Select(Function(r) CStr(r("name"))))
     End Sub
 
     <Fact>

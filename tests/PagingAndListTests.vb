@@ -60,6 +60,9 @@ Public Class PagingAndListTests
         Pager.SetLimitedDataset(Data, "t_page", "grp", "", "grp", blDistinct:=True, strDistField:="grp")
         Assert.Equal(4L, Pager.TotalRecordsCount)
         Assert.Equal({0, 1, 2, 3}, Column(Data.Tables(0), "grp"))
+        ' The page's connection goes back to the pool.
+        Assert.True(DataAccessTests.OnePool("").SetLimitedDataset(Data, "t_page", "id"))
+        Assert.True(DataAccessTests.OnePool("SELECT 1").DataExists())
     End Sub
 
     <Fact>
