@@ -105,7 +105,7 @@ badexit:
         End If
     End Sub
     Public Function txtUpCase(ByVal txtBox As TextBox) As Int16
-        txtUpCase = Asc(UCase(txtBox.Text))
+        If txtBox.Text <> "" Then txtUpCase = Asc(UCase(txtBox.Text))
 
     End Function
     Public Function JoinSQLParts(ByRef vntParts As Object, Optional ByVal strCriteria As String = Nothing) As String
@@ -334,7 +334,6 @@ badexit:
 exitfunc:
         dbTrans = Nothing
         mvarData = Nothing
-        FillCombo = True
         Exit Function
 badexit:
         dbTrans = Nothing
@@ -352,9 +351,10 @@ badexit:
         Dim objCmd As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
+        Dim sqlConn As SqlConnection = Nothing
 
         Try
-            Dim sqlConn As New SqlConnection(System.Configuration.ConfigurationManager.AppSettings("SP_ConnectionString").ToString())
+            sqlConn = New SqlConnection(System.Configuration.ConfigurationManager.AppSettings("SP_ConnectionString").ToString())
             sqlConn.Open()
             objCmd = New SqlCommand(strQuery, sqlConn)
             objCmd.CommandText = strQuery
@@ -375,6 +375,7 @@ badexit:
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
+            If sqlConn IsNot Nothing Then sqlConn.Close()
             objCmd = Nothing
             DA = Nothing
             DS = Nothing
@@ -447,7 +448,6 @@ exitfunc:
         dbTrans = Nothing
         objItem = Nothing
         mvarData = Nothing
-        FillHTMLCombo = True
         Exit Function
 badexit:
         dbTrans = Nothing

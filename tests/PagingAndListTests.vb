@@ -121,5 +121,7 @@ Public Class PagingAndListTests
         Run("INSERT IGNORE INTO t_incident VALUES (7)")
         Assert.True(Utility.FillIncidentIdCombo(List, "SELECT inc_num_IncidentId FROM t_incident"))
         Assert.Equal({"=", "General=0", "7=7"}, Texts(List.Items))
+        ' The fill gave its connection back: App.config's SP_ConnectionString has a pool of one.
+        Assert.True(Utility.FillIncidentIdCombo(List, "SELECT inc_num_IncidentId FROM t_incident"))
     End Sub
 End Class

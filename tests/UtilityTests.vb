@@ -106,6 +106,8 @@ Public Class UtilityTests
         Dim Box As New TextBox
         Box.Text = "abc"
         Assert.Equal(CShort(65), Utility.txtUpCase(Box))
+        Box.Text = ""
+        Assert.Equal(CShort(0), Utility.txtUpCase(Box))
         Assert.False(clsUtility.hideDTLVCommandRow(New DetailsView))
     End Sub
 End Class
