@@ -30,8 +30,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetReservedBoothsCWeekly(ByVal TransDate As Date, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -101,8 +99,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetReservedBoothsCMonthly(ByVal TransDate As String, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -157,8 +153,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetReservedBoothsMonthly(ByVal TransDate As String, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -213,8 +207,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetReservedBoothsWeekly(ByVal TransDate As Date, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -272,8 +264,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetVendorOutStandingDues(ByVal IsActive As Integer, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -325,8 +315,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetVendorInfoForCustomized(ByVal IsActive As Integer, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -404,7 +392,6 @@ Public Class clsMethods
         Dim RetValue As String = "FAILED"
         If StrxmlNotes IsNot Nothing Then
             Dim cmd As New SqlCommand()
-            Dim DT_GetQuerySQL As New DataSet()
             Dim connection As New SqlConnection(_connStr)
             Try
                 ' The parameters are built before Open, so an error here never leaves the
@@ -470,8 +457,6 @@ Public Class clsMethods
 
 
         Dim cmd As New SqlCommand()
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder()
         Dim DT_GetQuerySQL As New DataSet()
         Dim DA As New SqlDataAdapter
         Dim connection As New SqlConnection(_connStr)
@@ -509,8 +494,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetVendorInfoForCustomizedLatest(ByVal IsActive As Integer, ByVal EmailOrSms As Integer, ByVal StrCustCode As String, ByVal StrCustPWD As String, ByVal FromDate As String, ByVal ToDate As String, ByVal RentalType As Integer) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
@@ -568,8 +551,6 @@ Public Class clsMethods
 
 
         Dim cmd As New SqlCommand()
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder()
         Dim DT_GetQuerySQL As New DataSet()
         Dim DA As New SqlDataAdapter
         Dim connection As New SqlConnection(_connStr)
@@ -610,8 +591,6 @@ Public Class clsMethods
     ''' </summary>
     Public Shared Function GetVendorInfoForReceivedSMS(ByVal StrCustCode As String, ByVal StrCustPWD As String, ByVal FromNum As String) As String
 
-        Dim objDBFunc As New clsDBFunctions
-        Dim sSQL As New StringBuilder
         Dim Cm As New SqlCommand
         Dim DS As New DataSet
         Dim DA As New SqlDataAdapter
