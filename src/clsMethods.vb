@@ -36,8 +36,6 @@ Public Class clsMethods
         Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
-        ' Only the date is kept: a value with a time of 14:30 goes on at midnight.
-        Dim TransDate1 As Date = TransDate.Date
 
         Try
 
@@ -55,7 +53,8 @@ Public Class clsMethods
             ' 150 seconds. The customized and received-SMS queries use 0 instead, which waits
             ' without limit.
             Cm.CommandTimeout = 150
-            Cm.Parameters.AddWithValue("@ParamCWPeriod", TransDate1)
+            ' Only the date is kept: a value with a time of 14:30 goes on at midnight.
+            Cm.Parameters.AddWithValue("@ParamCWPeriod", TransDate.Date)
             Cm.Parameters.AddWithValue("@ParamCustomerCode", StrCustCode)
             Cm.Parameters.AddWithValue("@ParamCustomerPassword", StrCustPWD)
             DA.SelectCommand = Cm
@@ -86,7 +85,7 @@ Public Class clsMethods
         End Try
 
         ' The sentinel is plain text, not XML, so callers must test for it before parsing.
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO RESERVATION"
         End If
 
@@ -105,7 +104,6 @@ Public Class clsMethods
         Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
-        Dim TransDate1 As String = TransDate
 
         Try
 
@@ -119,7 +117,7 @@ Public Class clsMethods
 
             Cm.CommandType = CommandType.StoredProcedure
             Cm.CommandTimeout = 150
-            Cm.Parameters.AddWithValue("@ParamCMPeriod", TransDate1)
+            Cm.Parameters.AddWithValue("@ParamCMPeriod", TransDate)
             Cm.Parameters.AddWithValue("@ParamCustomerCode", StrCustCode)
             Cm.Parameters.AddWithValue("@ParamCustomerPassword", StrCustPWD)
             DA.SelectCommand = Cm
@@ -141,7 +139,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO RESERVATION"
         End If
 
@@ -159,7 +157,6 @@ Public Class clsMethods
         Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
-        Dim TransDate1 As String = TransDate
 
         Try
 
@@ -173,7 +170,7 @@ Public Class clsMethods
 
             Cm.CommandType = CommandType.StoredProcedure
             Cm.CommandTimeout = 150
-            Cm.Parameters.AddWithValue("@ParamMonthlyPeriod", TransDate1)
+            Cm.Parameters.AddWithValue("@ParamMonthlyPeriod", TransDate)
             Cm.Parameters.AddWithValue("@ParamCustomerCode", StrCustCode)
             Cm.Parameters.AddWithValue("@ParamCustomerPassword", StrCustPWD)
             DA.SelectCommand = Cm
@@ -195,7 +192,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO RESERVATION"
         End If
 
@@ -213,9 +210,6 @@ Public Class clsMethods
         Dim connection As New SqlConnection(_connStr)
 
         Dim StrXml As String = ""
-        ' The Date is turned into text month first (the invariant culture), whatever the server's
-        ' culture. Unlike the combined weekly method, any time of day stays in the string.
-        Dim TransDate1 As String = TransDate.ToString(Globalization.CultureInfo.InvariantCulture)
 
         Try
 
@@ -229,7 +223,9 @@ Public Class clsMethods
 
             Cm.CommandType = CommandType.StoredProcedure
             Cm.CommandTimeout = 150
-            Cm.Parameters.AddWithValue("@ParamWPeriod", TransDate1)
+            ' The Date is turned into text month first (the invariant culture), whatever the server's
+            ' culture. Unlike the combined weekly method, any time of day stays in the string.
+            Cm.Parameters.AddWithValue("@ParamWPeriod", TransDate.ToString(Globalization.CultureInfo.InvariantCulture))
             Cm.Parameters.AddWithValue("@ParamCustomerCode", StrCustCode)
             Cm.Parameters.AddWithValue("@ParamCustomerPassword", StrCustPWD)
             DA.SelectCommand = Cm
@@ -251,7 +247,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO RESERVATION"
         End If
 
@@ -303,7 +299,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO Outstanding dues"
         End If
 
@@ -353,7 +349,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO VENDORS"
         End If
 
@@ -535,7 +531,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO VENDORS"
         End If
 
@@ -626,7 +622,7 @@ Public Class clsMethods
             connection.Close()
         End Try
 
-        If StrXml.Trim.ToString = "" Then
+        If StrXml.Trim = "" Then
             StrXml = "NO VENDORS"
         End If
 
