@@ -361,17 +361,16 @@ Public Class clsMethods
     ''' value fails the conversion to Long and is rethrown.
     ''' </summary>
     Public Shared Function GetReservedDays() As Double
-        Dim object_DBFunctions As New clsDBFunctions
-        Dim strXML As New StringBuilder
+        Dim objDBFunc As New clsDBFunctions
+        Dim sSQL As New StringBuilder
         Dim sCm As New SqlCommand
         Dim DS As New DataSet
         Dim retVal As Long = 0
         Try
-            strXML.Clear()
-            strXML.Append("select spm_num_MaxReservedWeeks from Sysparms")
-            object_DBFunctions.SQLQuery = strXML.ToString
-            sCm.CommandText = strXML.ToString
-            object_DBFunctions.GetDataSet(DS, sCm)
+            sSQL.Append("select spm_num_MaxReservedWeeks from Sysparms")
+            objDBFunc.SQLQuery = sSQL.ToString
+            sCm.CommandText = sSQL.ToString
+            objDBFunc.GetDataSet(DS, sCm)
             If DS.Tables(0).Rows.Count > 0 Then
                 retVal = DS.Tables(0).Rows(0)(0)
             Else
@@ -453,7 +452,7 @@ Public Class clsMethods
 
 
         Dim cmd As New SqlCommand()
-        Dim DT_GetQuerySQL As New DataSet()
+        Dim DS As New DataSet()
         Dim DA As New SqlDataAdapter
         Dim connection As New SqlConnection(_connStr)
         Try
@@ -464,14 +463,14 @@ Public Class clsMethods
             cmd.CommandType = CommandType.StoredProcedure
             cmd.CommandTimeout = 150
             DA.SelectCommand = cmd
-            DA.Fill(DT_GetQuerySQL)
+            DA.Fill(DS)
             cmd.Parameters.Clear()
-            If DT_GetQuerySQL.Tables(0).Rows.Count > 0 Then
+            If DS.Tables(0).Rows.Count > 0 Then
 
                 Dim SB As New StringBuilder()
                 Using SW As New StringWriter(SB)
-                    DT_GetQuerySQL.Tables(0).TableName = "VendorList"
-                    DT_GetQuerySQL.WriteXml(SW)
+                    DS.Tables(0).TableName = "VendorList"
+                    DS.WriteXml(SW)
                     xmlVendorData = SB.ToString()
                 End Using
             End If
@@ -547,7 +546,7 @@ Public Class clsMethods
 
 
         Dim cmd As New SqlCommand()
-        Dim DT_GetQuerySQL As New DataSet()
+        Dim DS As New DataSet()
         Dim DA As New SqlDataAdapter
         Dim connection As New SqlConnection(_connStr)
         Try
@@ -562,15 +561,15 @@ Public Class clsMethods
             cmd.Parameters.AddWithValue("@ParamSearchdropValue", SearchdropValue)
             cmd.Parameters.AddWithValue("@ParamSearchKeyValue", SearchKeyValue)
             DA.SelectCommand = cmd
-            DA.Fill(DT_GetQuerySQL)
+            DA.Fill(DS)
             cmd.Parameters.Clear()
 
-            If DT_GetQuerySQL.Tables(0).Rows.Count > 0 Then
+            If DS.Tables(0).Rows.Count > 0 Then
 
                 Dim SB As New StringBuilder()
                 Using SW As New StringWriter(SB)
-                    DT_GetQuerySQL.Tables(0).TableName = "VendorList"
-                    DT_GetQuerySQL.WriteXml(SW)
+                    DS.Tables(0).TableName = "VendorList"
+                    DS.WriteXml(SW)
                     SearchedxmlVendorData = SB.ToString()
                 End Using
             End If
