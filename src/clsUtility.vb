@@ -269,7 +269,7 @@ badexit:
             lngRight = Int(lngRight / 2)
         Loop Until lngRight <= 0
 
-        DecodeRights = StrReverse(strTemp.PadRight(36, CChar("0")))
+        DecodeRights = StrReverse(strTemp.PadRight(36, "0"c))
 
     End Function
 
@@ -291,10 +291,10 @@ badexit:
 
         Const strPROCEDURE As String = "FillCombo"
         Dim mvarData As DataView
-        Dim dbTrans As clsDBFunctions
+        Dim objDBFunc As clsDBFunctions
 
         mvarData = New DataView
-        dbTrans = New clsDBFunctions
+        objDBFunc = New clsDBFunctions
 
         On Error GoTo badexit
 
@@ -319,7 +319,7 @@ badexit:
             strQuery = strQuery & strSort
         End If
 
-        With dbTrans
+        With objDBFunc
             .SQLQuery = strQuery
             If Not .GetReadOnlyData(mvarData, Nothing) Then GoTo exitfunc
 
@@ -332,11 +332,11 @@ badexit:
         End With
         FillCombo = True
 exitfunc:
-        dbTrans = Nothing
+        objDBFunc = Nothing
         mvarData = Nothing
         Exit Function
 badexit:
-        dbTrans = Nothing
+        objDBFunc = Nothing
         mvarData = Nothing
         Err.Raise(Err.Number, strPROCEDURE, Err.Description)
         Resume exitfunc
@@ -391,11 +391,11 @@ badexit:
 
         Const strPROCEDURE As String = "FillHTMLCombo"
         Dim mvarData As DataView
-        Dim dbTrans As clsDBFunctions
+        Dim objDBFunc As clsDBFunctions
         Dim objItem As ListItem
 
         mvarData = New DataView
-        dbTrans = New clsDBFunctions
+        objDBFunc = New clsDBFunctions
 
         On Error GoTo badexit
 
@@ -418,7 +418,7 @@ badexit:
             strQuery = strQuery & strSort
         End If
 
-        With dbTrans
+        With objDBFunc
             .SQLQuery = strQuery
             If Not .GetReadOnlyData(mvarData, Nothing) Then GoTo exitfunc
 
@@ -432,7 +432,7 @@ badexit:
                     End If
 
                     Dim i As Integer
-                    For i = CInt(0) To CInt(.Count - 1)
+                    For i = 0 To .Count - 1
                         If Trim(CStr(.Item(i).Item(strTextField) & "")) <> "" Then
                             objItem = New ListItem()
                             objItem.Text = CStr(.Item(i).Item(strTextField) & "")
@@ -445,12 +445,12 @@ badexit:
         End With
         FillHTMLCombo = True
 exitfunc:
-        dbTrans = Nothing
+        objDBFunc = Nothing
         objItem = Nothing
         mvarData = Nothing
         Exit Function
 badexit:
-        dbTrans = Nothing
+        objDBFunc = Nothing
         mvarData = Nothing
         Err.Raise(Err.Number, strPROCEDURE, Err.Description)
         Resume exitfunc
@@ -607,10 +607,10 @@ badexit:
 
         Const strPROCEDURE As String = "GetFieldValue"
         Dim mvarData As DataView
-        Dim dbTrans As clsDBFunctions
+        Dim objDBFunc As clsDBFunctions
 
         mvarData = New DataView
-        dbTrans = New clsDBFunctions
+        objDBFunc = New clsDBFunctions
 
         On Error GoTo badexit
 
@@ -633,7 +633,7 @@ badexit:
         End If
 
         Dim i As Integer
-        With dbTrans
+        With objDBFunc
             .SQLQuery = strQuery
             If Not .GetReadOnlyData(mvarData, Nothing) Then GoTo exitfunc
 
@@ -653,11 +653,11 @@ badexit:
             End With
         End With
 exitfunc:
-        dbTrans = Nothing
+        objDBFunc = Nothing
         mvarData = Nothing
         Exit Function
 badexit:
-        dbTrans = Nothing
+        objDBFunc = Nothing
         mvarData = Nothing
         Err.Raise(Err.Number, strPROCEDURE, Err.Description)
         Resume exitfunc
