@@ -1084,7 +1084,7 @@ DataExists_Error:
                 Dim lngRecordStart As Long
                 ' This is the zero-based start row: page 3 with Pagesize 10 starts at 20. With
                 ' 23 records that last page reads 3 rows.
-                lngRecordStart = (Int(Pagesize) * Int(CurrentPage)) - Int(Pagesize)
+                lngRecordStart = (Pagesize * CurrentPage) - Pagesize
                 cmdQuery.CommandText = strSQL
                 cmdQuery.CommandType = CommandType.Text
                 sdaQuery.SelectCommand = cmdQuery
@@ -1148,7 +1148,6 @@ DataExists_Error:
     Public Sub GetLatestPrice(ByVal strMaxDate As String)
         Dim clsUtility As New clsUtility
         Dim cmdQuery As SqlCommand
-        Dim sdaQuery As New SqlDataAdapter
         On Error GoTo GetLatestPrice_Error
         If Not OpenDBConnection() Then
             Exit Sub 'give error message
@@ -1164,7 +1163,6 @@ DataExists_Error:
                                  "@dtm_LatestDate", strMaxDate, DbType.DateTime, ParameterDirection.Input) Then
                     GoTo GetLatestPrice_WrapUp
                 End If
-                sdaQuery.SelectCommand = cmdQuery
                 ' The procedure is run only for its effect; any rows it returns are discarded.
                 .ExecuteNonQuery()
                 .Parameters.Clear()
@@ -1173,12 +1171,10 @@ DataExists_Error:
 GetLatestPrice_WrapUp:
         CloseDBConnection()
         cmdQuery = Nothing
-        sdaQuery = Nothing
         Exit Sub
 GetLatestPrice_Error:
         CloseDBConnection()
         cmdQuery = Nothing
-        sdaQuery = Nothing
         Err.Raise(Err.Number, "GetLatestPrice", Err.Description)
         Resume
     End Sub
